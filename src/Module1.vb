@@ -254,9 +254,9 @@ Module Module1
             oPar.iNRPAR00 = Partnernr
             oPar.SelectOne()
             bkPar = oPar.sBKPAR00.ToString
-            ' Names longer than 35 characters are cut to their first 34.
+            ' Names longer than 35 characters are cut to their first 35.
             If Len(bkPar) > 35 Then
-                bkPar = bkPar.Substring(0, 34)
+                bkPar = bkPar.Substring(0, 35)
             End If
             dwi.sBKPAR00 = bkPar
             dwi.sNAVVG00 = ""

@@ -1,0 +1,5 @@
+Namespace edokadb
+Public Class clsMyMitarbeiter
+Inherits clsMitarbeiter
+End Class
+End Namespace
