@@ -27,7 +27,7 @@ create table dokument_status (statusnr int identity primary key, dokumenitid nva
  bezeichnung nvarchar(255), reihenfolge int, folgestatus_durch_anderen_verantwortlichen bit,
  dokument_bearbeitung_moeglich bit, erledigung_ab int, dokument_ausgangsarchivierung bit,
  dokument_bearbeitung_abgeschlossen bit, aktiv bit, erstellt_am datetime, mutierer int);
-create table notizen (dokumentid nvarchar(22), betreff nvarchar(255), notiz nvarchar(max), erstellt_am datetime,
+create table notizen (dokumentid nvarchar(22), betreff nvarchar(255), notiz nvarchar(4000), erstellt_am datetime,
  mutiert_am datetime, aktiv bit, mutierer int, mandantnr int, ersteller int);
 create table doks (dokumentid nvarchar(22) primary key, dokument image);
 insert into key_tabelle (tabelle, keyvalue) values ('dokument', 0);
