@@ -233,10 +233,12 @@ Class Sitzung
 
     ' i int, b bit, d datetime, x image (as varbinary(max)), s nvarchar(4000) for the rest
     Private Shared Function Typ(name As String) As Char
-        name = name.ToLower
-        If name.StartsWith("int") Then Return "i"c
-        If name = "bit" OrElse name = "datetime" OrElse name = "image" Then Return "bdx"("bdi".IndexOf(name(0)))
-        Return "s"c
+        Select Case name.ToLower
+            Case "bit" : Return "b"c
+            Case "datetime" : Return "d"c
+            Case "image" : Return "x"c
+        End Select
+        Return If(name.ToLower.StartsWith("int"), "i"c, "s"c)
     End Function
 
     Private Sub Spalten(rd As SqliteDataReader, typen As String)
