@@ -13,7 +13,7 @@ Module Module1
 
     Public Sub Write_Log(logentry As String)
         ' Writes to file number 1, so it only works between the FileOpen and FileClose in Main.
-        WriteLine(1, Now().ToString("dd.MM.yyyy hh:mm.ss.fff") & ": " & logentry)
+        WriteLine(1, Now().ToString("dd.MM.yyyy HH:mm.ss.fff") & ": " & logentry)
     End Sub
 
 
@@ -299,7 +299,7 @@ Module Module1
             Dim oSh As New edokadb.clsStatushistory
             Dim nr As Integer
             oSh.cpMainConnectionProvider = conn
-            ' Returns the first column of the matching status row. It returns 0 if none is found.
+            ' Returns the first column of the matching status row. It throws if none is found.
             nr = Get_Statusnr(-1)
             oSh.cpMainConnectionProvider = conn
             oSh.iStatus = nr
@@ -347,8 +347,8 @@ Module Module1
             Write_Log("Status history erstellt")
             conn.CloseConnection(True)
             ' Every record receives the same file from My.Settings.Filename. Save_To_DB reports
-            ' failure only through its False return.
-            Save_To_DB(dokumentid, My.Settings.Filename, False)
+            ' failure only through its False return, which ends this record.
+            If Not Save_To_DB(dokumentid, My.Settings.Filename, False) Then Throw New Exception("Dokument " & dokumentid & " nicht gespeichert: " & My.Settings.Filename)
             Write_Log("Dokument in Datenbank gespeichert")
             ''insert Notiz
             Dim oMA As New edokadb.clsMitarbeiter
@@ -421,15 +421,15 @@ Module Module1
         Try
             Abfrage.ExecuteNonQuery()
         Catch ex As Exception
-            MsgBox(ex.Message)
+            Throw
         Finally
             conn.CloseConnection(True)
             Abfrage.Dispose()
         End Try
     End Function
     ''' <summary>
-    ''' Fill opens and closes the connection itself when it is closed. Errors are shown and the
-    ''' result stays 0.
+    ''' Fill opens and closes the connection itself when it is closed. Errors, and no matching
+    ''' row, go to the caller.
     ''' </summary>
     Public Function Get_Statusnr(nr As Integer) As Integer
         Dim Abfrage As New SqlClient.SqlCommand
@@ -445,7 +445,7 @@ Module Module1
             statusnr = CInt(ds_Status.Rows(0).Item(0))
 
         Catch e As Exception
-            MsgBox(e.Message)
+            Throw
         Finally
             Abfrage.Dispose()
             sda_Status.Dispose()

@@ -121,6 +121,9 @@ Public Class Module1Tests
         Assert.True(Importieren("ERR1;12345;2", "ERR2;12345;2"))
         Assert.Null(Wert("select notiz from notizen where dokumentid='ERR1'"))
         Assert.NotNull(Wert("select notiz from notizen where dokumentid='ERR2'"))
+        ' a file that can't be stored
+        Einstellungen("Filename") = "fehlt.pdf"
+        Assert.True(Importieren("ERR3;12345;2"))
     End Sub
 
     <Theory>
@@ -141,9 +144,7 @@ Public Class Module1Tests
     End Sub
 
     <Fact>
-    Public Sub Get_Statusnr_ohne_Treffer_gibt_0()
-        Dim nr As Integer = -1
-        Assert.True(MitMeldung(Sub() nr = Module1.Get_Statusnr(99)))
-        Assert.Equal(0, nr)
+    Public Sub Get_Statusnr_ohne_Treffer_wirft()
+        Assert.ThrowsAny(Of Exception)(Function() Module1.Get_Statusnr(99))
     End Sub
 End Class
