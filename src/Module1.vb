@@ -167,8 +167,8 @@ Module Module1
             Dim dwi As edokadb.clsDokumentcoldindexwert ''indexwert erstellen
             Dim sNrPar As String
             Dim bkPar As String
-            Dim min As String
-            Dim hr As String
+            Dim tag As String
+            Dim monat As String
             oDokumenttyp.SelectOne()
             ' Types flagged native-only are replaced by the type in My.Settings.EDokTyp. The
             ' defaults copied below come from that type, while the dokumenttypnr field keeps the
@@ -261,18 +261,18 @@ Module Module1
             dwi.sBKPAR00 = bkPar
             dwi.sNAVVG00 = ""
             dwi.sBEBEZ00 = "Korrespondenz"
-            ' min receives the day and hr the month, each padded to two digits. Day 5 of month 3
-            ' gives "05.03." followed by the year.
-            min = Trim(Day(erstellt_am.ToString))
-            While Len(min) < 2
-                min = "0" & min
+            ' Day and month, each padded to two digits. Day 5 of month 3 gives "05.03." followed by
+            ' the year.
+            tag = Trim(Day(erstellt_am))
+            While Len(tag) < 2
+                tag = "0" & tag
             End While
-            hr = Trim(Month(erstellt_am.ToString))
-            While Len(hr) < 2
-                hr = "0" & hr
+            monat = Trim(Month(erstellt_am))
+            While Len(monat) < 2
+                monat = "0" & monat
             End While
             bkPar = Trim(Str(Year(erstellt_am)))  ''verwende bkpar als jahr
-            bkPar = min & "." & hr & "." & bkPar 'sentdatum als dms01
+            bkPar = tag & "." & monat & "." & bkPar 'sentdatum als dms01
             dwi.sDMSTA01 = bkPar
             dwi.sBEDAT00 = "" 'Telebetragsdatum
             dwi.sBESTA00 = "Aktuell"
