@@ -314,8 +314,7 @@ Module Module1
             Dim oKeyNext As New edokadb.clsMyKey_Tabelle
             oKeyNext.cpMainConnectionProvider = conn
             ' Each history row takes its own key from the "statushistory" counter.
-            Dim lKey As Long = oKeyNext.get_dbkey("statushistory")
-            oSh.iStatushistorynr = lKey
+            oSh.iStatushistorynr = oKeyNext.get_dbkey("statushistory")
             conn.OpenConnection()
             oSh.Insert()
             conn.CloseConnection(True)
@@ -335,8 +334,7 @@ Module Module1
             conn.OpenConnection()
 
             oKeyNext.cpMainConnectionProvider = conn
-            lKey = oKeyNext.get_dbkey("statushistory")
-            oSh.iStatushistorynr = lKey
+            oSh.iStatushistorynr = oKeyNext.get_dbkey("statushistory")
             conn.OpenConnection()
             oSh.Insert()
             conn.CloseConnection(True)
@@ -375,8 +373,6 @@ Module Module1
     ''' </summary>
     Private Function Insert_Notiz(Dokumentid As String, Betreff As String, Notiz As String)
         Dim Abfrage As New SqlClient.SqlCommand
-        Dim ds_Notiz As New DataTable
-        Dim sda_Notiz As New SqlClient.SqlDataAdapter(Abfrage)
         Dim Abfragetext As String = "insert notizen (dokumentid, betreff , notiz , erstellt_am, mutiert_am, aktiv, mutierer, mandantnr, ersteller) "
         Abfragetext += " values(@dokumentid,@betreff,@notiz,@erstellt_am,@mutiert_am,1,1,1,1)"
 
@@ -406,8 +402,6 @@ Module Module1
     ''' </summary>
     Private Function insert_status(statusnr As Integer, bezeichnung As String, reihenfolge As Integer)
         Dim Abfrage As New SqlClient.SqlCommand
-        Dim ds_Status As New DataTable
-        Dim sda_Status As New SqlClient.SqlDataAdapter(Abfrage)
         Dim Abfragetext As String = "Insert dokument_status (dokumenitid,status_bezeichnungnr,bezeichnung,reihenfolge,folgestatus_durch_anderen_verantwortlichen,dokument_bearbeitung_moeglich,erledigung_ab,dokument_ausgangsarchivierung,dokument_Bearbeitung_abgeschlossen,aktiv,erstellt_am,mutierer) "
         Abfragetext &= " values ("
         Abfragetext += "@dokumentid," & statusnr.ToString & ",@bezeichnung," & reihenfolge.ToString & ",0,0,-1,0,0,1,@erstellt_am," & ersteller.ToString & ")"
