@@ -6,7 +6,7 @@ Module Globals
     ''' </summary>
     Public conn As New edokadb.clsConnectionProvider
     Public connJournale As New edokadb.clsConnectionProvider
-    Public Mitarbeiter As New edokaDB.clsMyMitarbeiter
+    Public Mitarbeiter As New edokadb.clsMyMitarbeiter
     Public CurrentMitarbeiterdata As New DataTable
     Public Applikationsdaten As DataTable
     Public AppldataRow As Integer
